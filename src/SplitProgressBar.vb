@@ -266,8 +266,8 @@ Public Class SplitProgressBar
                 If Me.InvokeRequired Then
                     ' The plain read skips the interlocked call when an update is already
                     ' queued. Exchange then lets only one caller see 0 and post BeginInvoke,
-                    ' so bursts of updates from worker threads queue at most one repaint while
-                    ' the flag stays 1.
+                    ' so a burst of updates from worker threads queues at most one repaint
+                    ' until RefreshControl clears the flag.
                     If updateQueued = 0 AndAlso 0 = Interlocked.Exchange(updateQueued, 1) Then
                         Me.BeginInvoke(myUpdateDeleg)
                     End If
@@ -283,7 +283,8 @@ Public Class SplitProgressBar
 
     Private Sub RefreshControl()
         ' Refresh invalidates and repaints at once, so callers on the UI thread see the new
-        ' state immediately.
+        ' state immediately. Clearing the flag first lets the next burst queue its repaint.
+        Interlocked.Exchange(updateQueued, 0)
         Me.Refresh()
     End Sub
 
