@@ -149,7 +149,7 @@ Class BarClassConverter
                               BarValues.BarMin.ToString(), ",", _
                               BarValues.BarStep.ToString(), ",", _
                               BarValues.BarValue.ToString)
-            Return ""
+            Return s
         End If
         Return MyBase.ConvertTo(context, culture, value, destinationType)
     End Function
