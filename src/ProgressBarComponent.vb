@@ -262,7 +262,7 @@ Class TextClassConverter
         If TypeOf value Is String Then
             Try
 
-                Dim s As String = _SomeTest
+                Dim s As String = CType(value, String)
                 Dim values() As String = Split(s, ",", , CompareMethod.Binary)
                 If Not IsNothing(values) Then
                     Dim TextV As New TextClass
@@ -299,7 +299,7 @@ Class TextClassConverter
                               TextValues.TextPanelAutoSize.ToString(), ",", _
                               TextValues.TextPanelWidth.ToString(), ",", _
                               TextValues.TextPanelAlignment.ToString)
-            Return ""
+            Return _SomeTest
         End If
         Return MyBase.ConvertTo(context, culture, value, destinationType)
     End Function
