@@ -10,13 +10,10 @@ Imports System.Threading
 Public Class SplitProgressBar
 
     Private _myBarTop As BarClass = New BarClass
-    Private _myBarTopHandler As Boolean = False
     Private _BarTopColor As Color = Color.FromArgb(77, 138, 249)  'same colour as Ant progress bar
     Private _myBarBottom As BarClass = New BarClass
-    Private _myBarBottomHandler As Boolean = False
     Private _BarBottomColor As Color = Color.FromArgb(57, 149, 25)
     Private _myText As TextClass = New TextClass
-    Private _myTextHander As Boolean = False
     Private _BarBackColor As Color = Color.White
     Private _BorderColor As Color = Color.Black
     Private _GradientBars As Boolean = False
@@ -111,13 +108,10 @@ Public Class SplitProgressBar
             Return _myBarTop
         End Get
         Set(ByVal Value As BarClass)
+            ' RefreshBar moves from the instance being replaced to the new one.
+            RemoveHandler _myBarTop.BarClassChanged, AddressOf RefreshBar
             _myBarTop = Value
-            ' Only the first assignment through this setter attaches RefreshBar. The
-            ' constructor hooks the initial instance without setting this flag.
-            If _myBarTopHandler = False Then
-                _myBarTopHandler = True
-                AddHandler _myBarTop.BarClassChanged, AddressOf RefreshBar
-            End If
+            AddHandler _myBarTop.BarClassChanged, AddressOf RefreshBar
             invokeUpdate()
 
         End Set
@@ -130,13 +124,10 @@ Public Class SplitProgressBar
             Return _myBarBottom
         End Get
         Set(ByVal Value As BarClass)
+            ' RefreshBar moves from the instance being replaced to the new one.
+            RemoveHandler _myBarBottom.BarClassChanged, AddressOf RefreshBar
             _myBarBottom = Value
-            ' Only the first assignment through this setter attaches RefreshBar. The
-            ' constructor hooks the initial instance without setting this flag.
-            If _myBarBottomHandler = False Then
-                _myBarBottomHandler = True
-                AddHandler _myBarBottom.BarClassChanged, AddressOf RefreshBar
-            End If
+            AddHandler _myBarBottom.BarClassChanged, AddressOf RefreshBar
             invokeUpdate()
 
         End Set
@@ -150,13 +141,10 @@ Public Class SplitProgressBar
             Return _myText
         End Get
         Set(ByVal Value As TextClass)
+            ' RefreshBar moves from the instance being replaced to the new one.
+            RemoveHandler _myText.TextClassChanged, AddressOf RefreshBar
             _myText = Value
-            ' Only the first assignment through this setter attaches RefreshBar. The
-            ' constructor hooks the initial instance without setting this flag.
-            If _myTextHander = False Then
-                _myTextHander = True
-                AddHandler _myText.TextClassChanged, AddressOf RefreshBar
-            End If
+            AddHandler _myText.TextClassChanged, AddressOf RefreshBar
             invokeUpdate()
         End Set
     End Property
@@ -435,6 +423,7 @@ Public Class SplitProgressBar
         e.Graphics.DrawLine(tColor, ox + sizeX - 1, oy, ox + sizeX - 1, oy + sizeY - 1) 'draw the line down the right side of the drawing area
         e.Graphics.DrawLine(tColor, ox, oy, ox, oy + sizeY - 1)                         'draw the line down the left side of the drawing area
         e.Graphics.DrawLine(tColor, ox, oy + sizeY - 1, ox + sizeX - 1, oy + sizeY - 1) 'draw the line across the bottom of the drawing area
+        tColor.Dispose()
 
         '  step 4: draw the bars
 
@@ -496,9 +485,8 @@ Public Class SplitProgressBar
         If _myBarTop.BarMax - _myBarTop.BarMin > 0 Then     'check barMax>0
 
             Dim w As Double
-            ' BarValue is divided by the range as is. It equals the completed fraction only
-            ' when BarMin is 0.
-            w = _myBarTop.BarValue / (_myBarTop.BarMax - _myBarTop.BarMin)
+            ' The completed fraction of the range from BarMin to BarMax.
+            w = (_myBarTop.BarValue - _myBarTop.BarMin) / (_myBarTop.BarMax - _myBarTop.BarMin)
 
             ' Both products round to the nearest integer when stored. For example, w 0.43 with
             ' useableWidth 196 gives tx 84, and tblockCount 19 gives Nx 8. Then 80 < 84, so a
@@ -552,6 +540,8 @@ Public Class SplitProgressBar
                     End If
                 End If
             End If
+            stripeBrush.Dispose()
+            lbg.Dispose()
 
             '---------only draw the lower sub-bar if the upper bar is not synced with the lower bar
             '
@@ -568,7 +558,7 @@ Public Class SplitProgressBar
             'Bar Two - Draw the Bottom Bar
             Dim sb As New SolidBrush(_BarBottomColor)   'setup the bottom bar's brush
             Dim w As Double
-            w = _myBarBottom.BarValue / (_myBarBottom.BarMax - _myBarBottom.BarMin)   ' the percentage of completion
+            w = (_myBarBottom.BarValue - _myBarBottom.BarMin) / (_myBarBottom.BarMax - _myBarBottom.BarMin)   ' the percentage of completion
 
             tx = w * useableWidth                   'total width including partial bars sizeX-beginx-4
             Nx = w * tblockCount                'division of whole bars across space of progress bar (0-n)
@@ -623,6 +613,8 @@ Public Class SplitProgressBar
                     End If
                 End If
             End If
+            sb.Dispose()
+            lbg.Dispose()
         End If
 
     End Sub

@@ -61,6 +61,11 @@ Public Class SplitProgressBarTests
         For Each p In {New Point(0, 10), New Point(199, 10), New Point(50, 0), New Point(50, 19)}
             AssertColor(bar.BorderColor, bmp, p.X, p.Y)
         Next
+        bar.BarTop.BarMin = 50
+        bar.BarTop.BarValue = 75    ' half of 50 to 100: 10 blocks, up to x 100
+        bmp = Draw(bar)
+        AssertColor(bar.BarTopColor, bmp, 100, 10)
+        AssertColor(bar.BarBackColor, bmp, 150, 10)
     End Sub
 
     <Fact>
@@ -77,6 +82,11 @@ Public Class SplitProgressBarTests
         AssertColor(bar.BarBottomColor, bmp, 100, 11)
         AssertColor(bar.BarBottomColor, bmp, 100, 17)
         AssertColor(bar.BarBackColor, bmp, 100, 18)
+        AssertColor(bar.BarBackColor, bmp, 150, 14)
+        bar.BarBottom.BarMin = 50
+        bar.BarBottom.BarValue = 75
+        bmp = Draw(bar)
+        AssertColor(bar.BarBottomColor, bmp, 100, 14)
         AssertColor(bar.BarBackColor, bmp, 150, 14)
     End Sub
 
@@ -193,6 +203,21 @@ Public Class SplitProgressBarTests
             painted = 0
             bottom.BarMax = 10
             Assert.True(painted > 0)
+            ' A second replacement takes over the repaints, and the ones it replaced stop.
+            Dim top2 As New BarClass, bottom2 As New BarClass, text2 As New TextClass
+            bar.BarTop = top2
+            bar.BarBottom = bottom2
+            bar.PanelDetails = text2
+            For Each change As Action In {Sub() top2.BarMax = 5, Sub() bottom2.BarMax = 5, Sub() text2.TextLabel = "Done"}
+                painted = 0
+                change()
+                Assert.True(painted > 0)
+            Next
+            painted = 0
+            top.BarMax = 50
+            bottom.BarMax = 50
+            text.TextLabel = "Old"
+            Assert.Equal(0, painted)
         End Using
     End Sub
 
