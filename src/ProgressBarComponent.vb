@@ -144,12 +144,11 @@ Class BarClassConverter
 
         If destinationType Is GetType(String) AndAlso TypeOf value Is BarClass Then
             Dim BarValues As BarClass = CType(value, BarClass)
-            Dim s As String = _
+            Return _
                 String.Concat(BarValues.BarMax.ToString(), ",", _
                               BarValues.BarMin.ToString(), ",", _
                               BarValues.BarStep.ToString(), ",", _
                               BarValues.BarValue.ToString)
-            Return s
         End If
         Return MyBase.ConvertTo(context, culture, value, destinationType)
     End Function
@@ -238,7 +237,6 @@ End Class
 Class TextClassConverter
     Inherits ExpandableObjectConverter
 
-    Private _SomeTest As String = ""
     Public Overloads Overrides Function CanConvertTo(ByVal context As ITypeDescriptorContext, _
        ByVal destinationType As Type) As Boolean
 
@@ -294,12 +292,11 @@ Class TextClassConverter
         If destinationType Is GetType(String) AndAlso TypeOf value Is TextClass Then
             Dim TextValues As TextClass = CType(value, TextClass)
 
-            _SomeTest = _
+            Return _
                 String.Concat(TextValues.TextLabel, ",", _
                               TextValues.TextPanelAutoSize.ToString(), ",", _
                               TextValues.TextPanelWidth.ToString(), ",", _
                               TextValues.TextPanelAlignment.ToString)
-            Return _SomeTest
         End If
         Return MyBase.ConvertTo(context, culture, value, destinationType)
     End Function
