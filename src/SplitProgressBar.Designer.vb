@@ -27,7 +27,7 @@ Partial Class SplitProgressBar
         components = New System.ComponentModel.Container()
 
         '
-        'ProgressBar
+        'SplitProgressBar
         '
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
 

@@ -150,7 +150,7 @@ Public Class SplitProgressBar
     End Property
 
 
-#Region "Backgound Image (READ ONLY)"
+#Region "Hidden base properties"
 
     ''' <summary>
     ''' These are hidden from the property grid but still pass through to the base control.
@@ -277,7 +277,7 @@ Public Class SplitProgressBar
     End Sub
 
     Private Function GetTextWidth() As Integer
-        Dim port As Integer = 0
+        Dim panelWidth As Integer = 0
         Dim chars As Integer
         Dim lines As Integer
 
@@ -287,25 +287,24 @@ Public Class SplitProgressBar
             Dim sf As New SizeF(0, 1000)
             Dim fmt As New StringFormat()
             Dim G As Graphics = Me.CreateGraphics()                     ' Get graphics object
-            Dim tsize As SizeF = New SizeF()                            ' empty sizeF object. To receive font sizes
 
-            tsize = G.MeasureString(_myText.TextLabel, Me.Font, sf, fmt, chars, lines)
+            Dim tsize As SizeF = G.MeasureString(_myText.TextLabel, Me.Font, sf, fmt, chars, lines)
             ' Adding 1 keeps the rounded width from clipping the last character.
-            port = CInt(tsize.Width) + 1
+            panelWidth = CInt(tsize.Width) + 1
             fmt.Dispose()               ' garbage collection
             G.Dispose()
             G = Nothing
         Else
             If _myText.TextLabel <> "" Then             'The panel label is not blank and the user has selected the size
-                port = _myText.TextPanelWidth
+                panelWidth = _myText.TextPanelWidth
             Else                                        'The panel text is blank
-                port = 0
+                panelWidth = 0
             End If
         End If
-        Return port
+        Return panelWidth
     End Function
 
-    Private Sub ProgressBar_Load(ByVal sender As Object, ByVal e As System.EventArgs) _
+    Private Sub SplitProgressBar_Load(ByVal sender As Object, ByVal e As System.EventArgs) _
     Handles MyBase.Load
 
         ' Double buffering with all painting in WM_PAINT avoids flicker, since every property
@@ -339,11 +338,11 @@ Public Class SplitProgressBar
         Return Color.FromArgb(r, g, b)
     End Function
 
-    Private Sub ProgressBar_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles MyBase.Paint
+    Private Sub SplitProgressBar_Paint(ByVal sender As Object, ByVal e As System.Windows.Forms.PaintEventArgs) Handles MyBase.Paint
         ' this is the main drawing section
         Dim rect As Rectangle
         Dim rect2 As Rectangle      'eventually used to draw the little blocks
-        Dim tColor As Pen = New Pen(_BorderColor)
+        Dim borderPen As Pen = New Pen(_BorderColor)
 
         '------------------------------------------------------------------------------
         ' Target each drawing process
@@ -392,7 +391,7 @@ Public Class SplitProgressBar
 
             'Complete or start (depending on your point of view) drawing the border on this
             textWidth = textWidth + 2
-            e.Graphics.DrawLine(tColor, ox + textWidth - 1, oy, ox + textWidth - 1, oy + sizeY - 1)
+            e.Graphics.DrawLine(borderPen, ox + textWidth - 1, oy, ox + textWidth - 1, oy + sizeY - 1)
 
             'Draw the text
             Dim tText As SolidBrush = New SolidBrush(_TextColor)
@@ -419,11 +418,11 @@ Public Class SplitProgressBar
         b = Nothing
         '  step 3: Draw the borders
 
-        e.Graphics.DrawLine(tColor, ox, oy, ox + sizeX - 1, oy)                         'draw the line across the top of the drawing area
-        e.Graphics.DrawLine(tColor, ox + sizeX - 1, oy, ox + sizeX - 1, oy + sizeY - 1) 'draw the line down the right side of the drawing area
-        e.Graphics.DrawLine(tColor, ox, oy, ox, oy + sizeY - 1)                         'draw the line down the left side of the drawing area
-        e.Graphics.DrawLine(tColor, ox, oy + sizeY - 1, ox + sizeX - 1, oy + sizeY - 1) 'draw the line across the bottom of the drawing area
-        tColor.Dispose()
+        e.Graphics.DrawLine(borderPen, ox, oy, ox + sizeX - 1, oy)                         'draw the line across the top of the drawing area
+        e.Graphics.DrawLine(borderPen, ox + sizeX - 1, oy, ox + sizeX - 1, oy + sizeY - 1) 'draw the line down the right side of the drawing area
+        e.Graphics.DrawLine(borderPen, ox, oy, ox, oy + sizeY - 1)                         'draw the line down the left side of the drawing area
+        e.Graphics.DrawLine(borderPen, ox, oy + sizeY - 1, ox + sizeX - 1, oy + sizeY - 1) 'draw the line across the bottom of the drawing area
+        borderPen.Dispose()
 
         '  step 4: draw the bars
 
@@ -467,16 +466,13 @@ Public Class SplitProgressBar
             bgradiant = False
         End If
 
-        Dim yoffset As Integer          'used to work out the width of the bar area
         Dim tblockCount As Integer      'number of mini blocks we have to draw
         Dim useableWidth As Integer     'the width of the bar area that can actually be painted
 
-        yoffset = Me.Width
-        yoffset = yoffset - textWidth - 4
-        useableWidth = yoffset
+        useableWidth = Me.Width - textWidth - 4
         ' Each block takes 10 pixels, 8 filled plus a 2-pixel gap. For example, Width 200 with
         ' no text gives a usable width of 196 and 19 blocks.
-        tblockCount = Math.Floor(yoffset / 10)        'determine number of blocks to put in gap
+        tblockCount = Math.Floor(useableWidth / 10)        'determine number of blocks to put in gap
 
         Dim tx As Integer                             'the x size of a bar (1 bar equals 10 lines)
         Dim Nx As Integer                         'number of whole bars
@@ -622,7 +618,7 @@ Public Class SplitProgressBar
     ''' <summary>
     ''' The layout depends on Width and Height, so every resize needs a full redraw.
     ''' </summary>
-    Private Sub ProgressBar_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Resize
+    Private Sub SplitProgressBar_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Resize
         invokeUpdate()
     End Sub
 
